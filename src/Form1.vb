@@ -345,7 +345,7 @@ Public Class Form1
     Public Sub MenuClick(ByVal sender As Object, ByVal e As System.EventArgs)
         Select Case sender.Text
             Case "&Print Current Record"
-                System.Diagnostics.Process.Start("print.txt")
+                OpenTarget("print.txt")
             Case "Print All &Data"
                 'printing out all the data
                 Call Printalldata(sender, e)
@@ -358,8 +358,22 @@ Public Class Form1
         End Select
     End Sub
 
+    ''' <summary>
+    ''' Opens a file or link with its associated program, through xdg-open where the system is not
+    ''' Windows.
+    ''' </summary>
+    Private Sub OpenTarget(ByVal target As String)
+        If Environment.OSVersion.Platform = PlatformID.Win32NT Then
+            System.Diagnostics.Process.Start(target)
+        Else
+            Dim info As New System.Diagnostics.ProcessStartInfo("xdg-open", """" & target & """")
+            info.UseShellExecute = False
+            System.Diagnostics.Process.Start(info)
+        End If
+    End Sub
+
     Private Sub Linkl_Click(ByVal sender As Object, ByVal e As System.EventArgs)
-        System.Diagnostics.Process.Start("http://www.evrano.example")
+        OpenTarget("http://www.evrano.example")
     End Sub
 
     ''' <summary>
@@ -534,7 +548,7 @@ Public Class Form1
             Dim myFile As OpenFileDialog = New OpenFileDialog()
 
             If myFile.ShowDialog() = Windows.Forms.DialogResult.OK Then
-                myForm3 = myForm3 + " " + myFile.FileName.Substring(myFile.FileName.LastIndexOf("\") + 1)
+                myForm3 = myForm3 + " " + myFile.FileName.Substring(myFile.FileName.LastIndexOf(Path.DirectorySeparatorChar) + 1)
                 ' Copy is called without overwrite, so attaching a file with the same name to the
                 ' same record again throws.
                 System.IO.File.Copy(myFile.FileName, myForm3)
@@ -579,7 +593,7 @@ Public Class Form1
         myBody = myBody + Label15.Text & ":%0A                                             "
         myBody = myBody + regex.Replace(TextBox15.Text, " ") + "%0A"
 
-        System.Diagnostics.Process.Start(myBody)
+        OpenTarget(myBody)
 
     End Sub
 
@@ -638,7 +652,7 @@ Public Class Form1
         ' Uses the same record test as ListFiles.
         If myControl.Text.Substring(myControl.Text.IndexOf(".") + 1) <> "xml" Then
             If MessageBox.Show("Open file in associated application for the type of file", "Open file", MessageBoxButtons.OKCancel, MessageBoxIcon.None, MessageBoxDefaultButton.Button1) = Windows.Forms.DialogResult.OK Then
-                System.Diagnostics.Process.Start(myForm)
+                OpenTarget(myForm)
             Else
                 ' Reached only when opening was cancelled. The default answer is No.
                 If MessageBox.Show("Delete attached file", "Delete file", MessageBoxButtons.YesNo, MessageBoxIcon.None, MessageBoxDefaultButton.Button2) = Windows.Forms.DialogResult.Yes Then
@@ -650,7 +664,7 @@ Public Class Form1
             Dim doc As New XmlDocument
             ' With no resolver, external DTDs and entities in the file are not fetched.
             doc.XmlResolver = Nothing
-            doc.Load(myForm)
+            doc.Load(Path.GetFullPath(myForm))
             ' print.txt goes to the working directory and is rewritten on every record load.
             ' "Print Current Record" opens this file, so it shows the record as last loaded, not
             ' edits made since.
@@ -763,7 +777,7 @@ Public Class Form1
 
             writer.Close()
         End If
-        System.Diagnostics.Process.Start("printall.txt")
+        OpenTarget("printall.txt")
     End Sub
 
     ''' <summary>
@@ -829,7 +843,7 @@ Public Class Form1
             writer.Write("</table></body></html>")
             writer.Close()
         End If
-        System.Diagnostics.Process.Start("exportall.html")
+        OpenTarget("exportall.html")
     End Sub
 
 End Class
