@@ -345,7 +345,8 @@ Public Class Form1
     Public Sub MenuClick(ByVal sender As Object, ByVal e As System.EventArgs)
         Select Case sender.Text
             Case "&Print Current Record"
-                OpenTarget("print.txt")
+                ' print.txt exists only once a record has been loaded.
+                If System.IO.File.Exists("print.txt") Then OpenTarget("print.txt")
             Case "Print All &Data"
                 'printing out all the data
                 Call Printalldata(sender, e)
@@ -549,9 +550,8 @@ Public Class Form1
 
             If myFile.ShowDialog() = Windows.Forms.DialogResult.OK Then
                 myForm3 = myForm3 + " " + myFile.FileName.Substring(myFile.FileName.LastIndexOf(Path.DirectorySeparatorChar) + 1)
-                ' Copy is called without overwrite, so attaching a file with the same name to the
-                ' same record again throws.
-                System.IO.File.Copy(myFile.FileName, myForm3)
+                ' Attaching a file with the same name to the same record again replaces the copy.
+                System.IO.File.Copy(myFile.FileName, myForm3, True)
                 'Call on the method that will put the file into the FlowLayOutPanel1  
                 Call ListFiles(sender, e)
             End If
@@ -566,8 +566,8 @@ Public Class Form1
         Dim myBody As String = "mailto:?body=%0A%0A%0A"
         ' Characters outside this set become spaces. Line breaks in the multiline fields are among
         ' them, so each field goes out on one line. An & is also replaced, so it cannot end the
-        ' body parameter early.
-        Dim regex As New Regex("[^A-Za-z0-9.,!$%#@*();:'<>-_+={}]")
+        ' body parameter early, and a # too, so it cannot start a fragment that cuts the body off.
+        Dim regex As New Regex("[^A-Za-z0-9.,!$%@*();:'<>-_+={}]")
         myBody = myBody + Label4.Text & ":%0A                                             "
         myBody = myBody + regex.Replace(TextBox4.Text, " ") + "%0A"
         myBody = myBody + Label5.Text & ":%0A                                             "
@@ -611,6 +611,10 @@ Public Class Form1
         If (Directory.Exists(sPath)) Then
             Dim dir As DirectoryInfo
             Dim file As FileInfo
+            ' Disposing a button also removes it from the panel and frees its window handle.
+            For i As Integer = panel1.Controls.Count - 1 To 0 Step -1
+                panel1.Controls(i).Dispose()
+            Next
             panel1.Controls.Clear()
             'List the directory and file names using DirectoryInfo class  
             dir = New DirectoryInfo(sPath)
@@ -726,6 +730,9 @@ Public Class Form1
 
 
         Dim writer As New StreamWriter("printall.txt")
+        ' Closed in Finally, so a missing folder or a record that fails to load does not leave the
+        ' file open.
+        Try
         If (Directory.Exists(sPath)) Then
             Dim dir As DirectoryInfo
             Dim file As FileInfo
@@ -775,8 +782,10 @@ Public Class Form1
 
             Next
 
-            writer.Close()
         End If
+        Finally
+            writer.Close()
+        End Try
         OpenTarget("printall.txt")
     End Sub
 
@@ -788,6 +797,8 @@ Public Class Form1
         Dim sPath As String
         sPath = "C:/" + LabelApp.Text
         Dim writer As New StreamWriter("exportall.html")
+        ' Closed in Finally, as in Printalldata.
+        Try
         If (Directory.Exists(sPath)) Then
             Dim dir As DirectoryInfo
             Dim file As FileInfo
@@ -826,23 +837,25 @@ Public Class Form1
                 writer.Write("<tr>")
                 ' The trailing &nbsp; keeps empty cells from collapsing, so their borders still
                 ' show.
-                writer.WriteLine("<td>" & doc.GetElementsByTagName(Replace(Label4.Text, " ", "_")).Item(0).InnerText.ToString() & "&nbsp;</td>")
-                writer.WriteLine("<td>" & doc.GetElementsByTagName(Replace(Label5.Text, " ", "_")).Item(0).InnerText.ToString() & "&nbsp;</td>")
-                writer.WriteLine("<td>" & doc.GetElementsByTagName(Replace(Label6.Text, " ", "_")).Item(0).InnerText.ToString() & "&nbsp;</td>")
-                writer.WriteLine("<td>" & doc.GetElementsByTagName(Replace(Label7.Text, " ", "_")).Item(0).InnerText.ToString() & "&nbsp;</td>")
-                writer.WriteLine("<td>" & doc.GetElementsByTagName(Replace(Label8.Text, " ", "_")).Item(0).InnerText.ToString() & "&nbsp;</td>")
-                writer.WriteLine("<td>" & doc.GetElementsByTagName(Replace(Label9.Text, " ", "_")).Item(0).InnerText.ToString() & "&nbsp;</td>")
-                writer.WriteLine("<td>" & doc.GetElementsByTagName(Replace(Label10.Text, " ", "_")).Item(0).InnerText.ToString() & "&nbsp;</td>")
-                writer.WriteLine("<td>" & doc.GetElementsByTagName(Replace(Label11.Text, " ", "_")).Item(0).InnerText.ToString() & "&nbsp;</td>")
-                writer.WriteLine("<td>" & doc.GetElementsByTagName(Replace(Label12.Text, " ", "_")).Item(0).InnerText.ToString() & "&nbsp;</td>")
-                writer.WriteLine("<td>" & doc.GetElementsByTagName(Replace(Label13.Text, " ", "_")).Item(0).InnerText.ToString() & "&nbsp;</td>")
-                writer.WriteLine("<td>" & doc.GetElementsByTagName(Replace(Label14.Text, " ", "_")).Item(0).InnerText.ToString() & "&nbsp;</td>")
-                writer.WriteLine("<td>" & doc.GetElementsByTagName(Replace(Label15.Text, " ", "_")).Item(0).InnerText.ToString() & "&nbsp;</td>")
+                writer.WriteLine("<td>" & System.Net.WebUtility.HtmlEncode(doc.GetElementsByTagName(Replace(Label4.Text, " ", "_")).Item(0).InnerText.ToString()) & "&nbsp;</td>")
+                writer.WriteLine("<td>" & System.Net.WebUtility.HtmlEncode(doc.GetElementsByTagName(Replace(Label5.Text, " ", "_")).Item(0).InnerText.ToString()) & "&nbsp;</td>")
+                writer.WriteLine("<td>" & System.Net.WebUtility.HtmlEncode(doc.GetElementsByTagName(Replace(Label6.Text, " ", "_")).Item(0).InnerText.ToString()) & "&nbsp;</td>")
+                writer.WriteLine("<td>" & System.Net.WebUtility.HtmlEncode(doc.GetElementsByTagName(Replace(Label7.Text, " ", "_")).Item(0).InnerText.ToString()) & "&nbsp;</td>")
+                writer.WriteLine("<td>" & System.Net.WebUtility.HtmlEncode(doc.GetElementsByTagName(Replace(Label8.Text, " ", "_")).Item(0).InnerText.ToString()) & "&nbsp;</td>")
+                writer.WriteLine("<td>" & System.Net.WebUtility.HtmlEncode(doc.GetElementsByTagName(Replace(Label9.Text, " ", "_")).Item(0).InnerText.ToString()) & "&nbsp;</td>")
+                writer.WriteLine("<td>" & System.Net.WebUtility.HtmlEncode(doc.GetElementsByTagName(Replace(Label10.Text, " ", "_")).Item(0).InnerText.ToString()) & "&nbsp;</td>")
+                writer.WriteLine("<td>" & System.Net.WebUtility.HtmlEncode(doc.GetElementsByTagName(Replace(Label11.Text, " ", "_")).Item(0).InnerText.ToString()) & "&nbsp;</td>")
+                writer.WriteLine("<td>" & System.Net.WebUtility.HtmlEncode(doc.GetElementsByTagName(Replace(Label12.Text, " ", "_")).Item(0).InnerText.ToString()) & "&nbsp;</td>")
+                writer.WriteLine("<td>" & System.Net.WebUtility.HtmlEncode(doc.GetElementsByTagName(Replace(Label13.Text, " ", "_")).Item(0).InnerText.ToString()) & "&nbsp;</td>")
+                writer.WriteLine("<td>" & System.Net.WebUtility.HtmlEncode(doc.GetElementsByTagName(Replace(Label14.Text, " ", "_")).Item(0).InnerText.ToString()) & "&nbsp;</td>")
+                writer.WriteLine("<td>" & System.Net.WebUtility.HtmlEncode(doc.GetElementsByTagName(Replace(Label15.Text, " ", "_")).Item(0).InnerText.ToString()) & "&nbsp;</td>")
                 writer.Write("</tr>")
             Next
             writer.Write("</table></body></html>")
-            writer.Close()
         End If
+        Finally
+            writer.Close()
+        End Try
         OpenTarget("exportall.html")
     End Sub
 

@@ -170,6 +170,9 @@ Public Class FormTests
     <Fact>
     Public Sub ClickingRecordLoadsItAndPrintCurrentRecordOpensPrintTxt()
         Start()
+        ClickMenu("&Print Current Record")
+        Threading.Thread.Sleep(1000)
+        Assert.False(File.Exists("opened.log"))
         FillRecord()
         ClickButton("Save")
         ClickButton("Reset")
