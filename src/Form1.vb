@@ -401,14 +401,14 @@ Public Class Form1
         ' file name. "AC/DC" and "AC DC" therefore give the same file and trigger the overwrite
         ' prompt.
         Dim regex As New Regex("[^A-Za-z0-9]")
-        Dim myForm As String
-        myForm = sPath + "/" + regex.Replace(TextBox4.Text, " ") + " " + regex.Replace(TextBox5.Text, " ") + " " + regex.Replace(TextBox6.Text, " ") + ".xml"
-        If System.IO.File.Exists(myForm) Then
+        Dim recordFile As String
+        recordFile = sPath + "/" + regex.Replace(TextBox4.Text, " ") + " " + regex.Replace(TextBox5.Text, " ") + " " + regex.Replace(TextBox6.Text, " ") + ".xml"
+        If System.IO.File.Exists(recordFile) Then
             ' The default button is Cancel, so pressing Enter keeps the existing file.
             If MessageBox.Show("File already exists, Overwrite?", "File Exists", MessageBoxButtons.OKCancel, MessageBoxIcon.None, MessageBoxDefaultButton.Button2) = Windows.Forms.DialogResult.Cancel Then saveok = 0
         End If
         If saveok = 1 Then
-            Dim xtw As New XmlTextWriter(myForm, Nothing)
+            Dim xtw As New XmlTextWriter(recordFile, Nothing)
             With xtw
                 'let's write the child elements
                 .Formatting = Xml.Formatting.Indented
@@ -511,17 +511,17 @@ Public Class Form1
         Dim regex As New Regex("[^A-Za-z0-9]")
         ' Must build the name exactly as ButtonSubmit_Click does, or the record's file will not be
         ' found.
-        Dim myForm2 As String = sPath + "/" + regex.Replace(TextBox4.Text, " ") + " " + regex.Replace(TextBox5.Text, " ") + " " + regex.Replace(TextBox6.Text, " ") + ".xml"
+        Dim recordFile As String = sPath + "/" + regex.Replace(TextBox4.Text, " ") + " " + regex.Replace(TextBox5.Text, " ") + " " + regex.Replace(TextBox6.Text, " ") + ".xml"
 
         ' When no such file exists there is no prompt. File.Delete does not throw for a missing
         ' file, so nothing happens beyond the list refresh.
-        If System.IO.File.Exists(myForm2) Then
+        If System.IO.File.Exists(recordFile) Then
             If MessageBox.Show("Please Confirm Delete", "Confirm Delete", MessageBoxButtons.OKCancel, MessageBoxIcon.None, MessageBoxDefaultButton.Button2) = Windows.Forms.DialogResult.Cancel Then deleteok = 0
         End If
         If deleteok = 1 Then
             ' Only the .xml file is removed. Attachments that share the record's name prefix stay
             ' in the folder.
-            System.IO.File.Delete(myForm2)
+            System.IO.File.Delete(recordFile)
             Call ListFiles(sender, e)
         End If
     End Sub
@@ -543,15 +543,15 @@ Public Class Form1
             Dim regex As New Regex("[^A-Za-z0-9]")
             ' No extension here. The attached file's own name, extension included, is appended
             ' below.
-            Dim myForm3 As String = sPath + "/" + regex.Replace(TextBox4.Text, " ") + " " + regex.Replace(TextBox5.Text, " ") + " " + regex.Replace(TextBox6.Text, " ")
+            Dim attachmentFile As String = sPath + "/" + regex.Replace(TextBox4.Text, " ") + " " + regex.Replace(TextBox5.Text, " ") + " " + regex.Replace(TextBox6.Text, " ")
 
 
-            Dim myFile As OpenFileDialog = New OpenFileDialog()
+            Dim fileDialog As OpenFileDialog = New OpenFileDialog()
 
-            If myFile.ShowDialog() = Windows.Forms.DialogResult.OK Then
-                myForm3 = myForm3 + " " + myFile.FileName.Substring(myFile.FileName.LastIndexOf(Path.DirectorySeparatorChar) + 1)
+            If fileDialog.ShowDialog() = Windows.Forms.DialogResult.OK Then
+                attachmentFile = attachmentFile + " " + fileDialog.FileName.Substring(fileDialog.FileName.LastIndexOf(Path.DirectorySeparatorChar) + 1)
                 ' Attaching a file with the same name to the same record again replaces the copy.
-                System.IO.File.Copy(myFile.FileName, myForm3, True)
+                System.IO.File.Copy(fileDialog.FileName, attachmentFile, True)
                 'Call on the method that will put the file into the FlowLayOutPanel1  
                 Call ListFiles(sender, e)
             End If
@@ -652,15 +652,15 @@ Public Class Form1
         Dim sPath As String
         sPath = "C:/" + LabelApp.Text
         Dim myControl As Control = CType(sender, Control)
-        Dim myForm As String = sPath + "/" + myControl.Text
+        Dim clickedFile As String = sPath + "/" + myControl.Text
         ' Uses the same record test as ListFiles.
         If myControl.Text.Substring(myControl.Text.IndexOf(".") + 1) <> "xml" Then
             If MessageBox.Show("Open file in associated application for the type of file", "Open file", MessageBoxButtons.OKCancel, MessageBoxIcon.None, MessageBoxDefaultButton.Button1) = Windows.Forms.DialogResult.OK Then
-                OpenTarget(myForm)
+                OpenTarget(clickedFile)
             Else
                 ' Reached only when opening was cancelled. The default answer is No.
                 If MessageBox.Show("Delete attached file", "Delete file", MessageBoxButtons.YesNo, MessageBoxIcon.None, MessageBoxDefaultButton.Button2) = Windows.Forms.DialogResult.Yes Then
-                    System.IO.File.Delete(myForm)
+                    System.IO.File.Delete(clickedFile)
                     Call ListFiles(sender, e)
                 End If
             End If
@@ -668,7 +668,7 @@ Public Class Form1
             Dim doc As New XmlDocument
             ' With no resolver, external DTDs and entities in the file are not fetched.
             doc.XmlResolver = Nothing
-            doc.Load(Path.GetFullPath(myForm))
+            doc.Load(Path.GetFullPath(clickedFile))
             ' print.txt goes to the working directory and is rewritten on every record load.
             ' "Print Current Record" opens this file, so it shows the record as last loaded, not
             ' edits made since.
