@@ -170,7 +170,7 @@ Public Class Form1
         Label14.Location = New Point(25, 360)
         TextBox14.Size = New Size(400, 20)
         TextBox14.Location = New Point(250, 360)
-        TextBox14.Multiline = ("True")
+        TextBox14.Multiline = True
         TextBox14.Size = New Size(400, 60)
         TextBox14.ScrollBars = ScrollBars.Vertical
         Me.Controls.Add(Label14)
@@ -181,7 +181,7 @@ Public Class Form1
         Label15.Location = New Point(25, 430)
         TextBox15.Size = New Size(400, 20)
         TextBox15.Location = New Point(250, 430)
-        TextBox15.Multiline = ("True")
+        TextBox15.Multiline = True
         TextBox15.Size = New Size(400, 60)
         TextBox15.ScrollBars = ScrollBars.Vertical
         Me.Controls.Add(Label15)
@@ -471,7 +471,6 @@ Public Class Form1
                 .WriteEndDocument()
                 .Close()
             End With
-            xtw = Nothing
             ' Refreshed so a newly created file shows up in the list.
             Call ListFiles(sender, e)
         End If
@@ -678,43 +677,43 @@ Public Class Form1
             writer.WriteLine()
             ' Item(0) is Nothing when the element is missing, so every file must hold all twelve
             ' elements.
-            TextBox4.Text = doc.GetElementsByTagName(Replace(Label4.Text, " ", "_")).Item(0).InnerText.ToString()
+            TextBox4.Text = doc.GetElementsByTagName(Replace(Label4.Text, " ", "_")).Item(0).InnerText
 
             writer.Write(Label4.Text)
-            writer.WriteLine(": " & doc.GetElementsByTagName(Replace(Label4.Text, " ", "_")).Item(0).InnerText.ToString())
-            TextBox5.Text = doc.GetElementsByTagName(Replace(Label5.Text, " ", "_")).Item(0).InnerText.ToString()
+            writer.WriteLine(": " & doc.GetElementsByTagName(Replace(Label4.Text, " ", "_")).Item(0).InnerText)
+            TextBox5.Text = doc.GetElementsByTagName(Replace(Label5.Text, " ", "_")).Item(0).InnerText
             writer.Write(Label5.Text)
-            writer.WriteLine(": " & doc.GetElementsByTagName(Replace(Label5.Text, " ", "_")).Item(0).InnerText.ToString())
-            TextBox6.Text = doc.GetElementsByTagName(Replace(Label6.Text, " ", "_")).Item(0).InnerText.ToString()
+            writer.WriteLine(": " & doc.GetElementsByTagName(Replace(Label5.Text, " ", "_")).Item(0).InnerText)
+            TextBox6.Text = doc.GetElementsByTagName(Replace(Label6.Text, " ", "_")).Item(0).InnerText
             writer.Write(Label6.Text)
-            writer.WriteLine(": " & doc.GetElementsByTagName(Replace(Label6.Text, " ", "_")).Item(0).InnerText.ToString())
-            TextBox7.Text = doc.GetElementsByTagName(Replace(Label7.Text, " ", "_")).Item(0).InnerText.ToString()
+            writer.WriteLine(": " & doc.GetElementsByTagName(Replace(Label6.Text, " ", "_")).Item(0).InnerText)
+            TextBox7.Text = doc.GetElementsByTagName(Replace(Label7.Text, " ", "_")).Item(0).InnerText
             writer.Write(Label7.Text)
-            writer.WriteLine(": " & doc.GetElementsByTagName(Replace(Label7.Text, " ", "_")).Item(0).InnerText.ToString())
-            TextBox8.Text = doc.GetElementsByTagName(Replace(Label8.Text, " ", "_")).Item(0).InnerText.ToString()
+            writer.WriteLine(": " & doc.GetElementsByTagName(Replace(Label7.Text, " ", "_")).Item(0).InnerText)
+            TextBox8.Text = doc.GetElementsByTagName(Replace(Label8.Text, " ", "_")).Item(0).InnerText
             writer.Write(Label8.Text)
-            writer.WriteLine(": " & doc.GetElementsByTagName(Replace(Label8.Text, " ", "_")).Item(0).InnerText.ToString())
-            TextBox9.Text = doc.GetElementsByTagName(Replace(Label9.Text, " ", "_")).Item(0).InnerText.ToString()
+            writer.WriteLine(": " & doc.GetElementsByTagName(Replace(Label8.Text, " ", "_")).Item(0).InnerText)
+            TextBox9.Text = doc.GetElementsByTagName(Replace(Label9.Text, " ", "_")).Item(0).InnerText
             writer.Write(Label9.Text)
-            writer.WriteLine(": " & doc.GetElementsByTagName(Replace(Label9.Text, " ", "_")).Item(0).InnerText.ToString())
-            TextBox10.Text = doc.GetElementsByTagName(Replace(Label10.Text, " ", "_")).Item(0).InnerText.ToString()
+            writer.WriteLine(": " & doc.GetElementsByTagName(Replace(Label9.Text, " ", "_")).Item(0).InnerText)
+            TextBox10.Text = doc.GetElementsByTagName(Replace(Label10.Text, " ", "_")).Item(0).InnerText
             writer.Write(Label10.Text)
-            writer.WriteLine(": " & doc.GetElementsByTagName(Replace(Label10.Text, " ", "_")).Item(0).InnerText.ToString())
-            TextBox11.Text = doc.GetElementsByTagName(Replace(Label11.Text, " ", "_")).Item(0).InnerText.ToString()
+            writer.WriteLine(": " & doc.GetElementsByTagName(Replace(Label10.Text, " ", "_")).Item(0).InnerText)
+            TextBox11.Text = doc.GetElementsByTagName(Replace(Label11.Text, " ", "_")).Item(0).InnerText
             writer.Write(Label11.Text)
-            writer.WriteLine(": " & doc.GetElementsByTagName(Replace(Label11.Text, " ", "_")).Item(0).InnerText.ToString())
-            TextBox12.Text = doc.GetElementsByTagName(Replace(Label12.Text, " ", "_")).Item(0).InnerText.ToString()
+            writer.WriteLine(": " & doc.GetElementsByTagName(Replace(Label11.Text, " ", "_")).Item(0).InnerText)
+            TextBox12.Text = doc.GetElementsByTagName(Replace(Label12.Text, " ", "_")).Item(0).InnerText
             writer.Write(Label12.Text)
-            writer.WriteLine(": " & doc.GetElementsByTagName(Replace(Label12.Text, " ", "_")).Item(0).InnerText.ToString())
-            TextBox13.Text = doc.GetElementsByTagName(Replace(Label13.Text, " ", "_")).Item(0).InnerText.ToString()
+            writer.WriteLine(": " & doc.GetElementsByTagName(Replace(Label12.Text, " ", "_")).Item(0).InnerText)
+            TextBox13.Text = doc.GetElementsByTagName(Replace(Label13.Text, " ", "_")).Item(0).InnerText
             writer.Write(Label13.Text)
-            writer.WriteLine(": " & doc.GetElementsByTagName(Replace(Label13.Text, " ", "_")).Item(0).InnerText.ToString())
-            TextBox14.Text = doc.GetElementsByTagName(Replace(Label14.Text, " ", "_")).Item(0).InnerText.ToString()
+            writer.WriteLine(": " & doc.GetElementsByTagName(Replace(Label13.Text, " ", "_")).Item(0).InnerText)
+            TextBox14.Text = doc.GetElementsByTagName(Replace(Label14.Text, " ", "_")).Item(0).InnerText
             writer.Write(Label14.Text)
-            writer.WriteLine(": " & doc.GetElementsByTagName(Replace(Label14.Text, " ", "_")).Item(0).InnerText.ToString())
-            TextBox15.Text = doc.GetElementsByTagName(Replace(Label15.Text, " ", "_")).Item(0).InnerText.ToString()
+            writer.WriteLine(": " & doc.GetElementsByTagName(Replace(Label14.Text, " ", "_")).Item(0).InnerText)
+            TextBox15.Text = doc.GetElementsByTagName(Replace(Label15.Text, " ", "_")).Item(0).InnerText
             writer.Write(Label15.Text)
-            writer.WriteLine(": " & doc.GetElementsByTagName(Replace(Label15.Text, " ", "_")).Item(0).InnerText.ToString())
+            writer.WriteLine(": " & doc.GetElementsByTagName(Replace(Label15.Text, " ", "_")).Item(0).InnerText)
 
             writer.Close()
         End If
@@ -753,29 +752,29 @@ Public Class Form1
 
 
                 writer.Write(Label4.Text)
-                writer.WriteLine(": " & doc.GetElementsByTagName(Replace(Label4.Text, " ", "_")).Item(0).InnerText.ToString())
+                writer.WriteLine(": " & doc.GetElementsByTagName(Replace(Label4.Text, " ", "_")).Item(0).InnerText)
                 writer.Write(Label5.Text)
-                writer.WriteLine(": " & doc.GetElementsByTagName(Replace(Label5.Text, " ", "_")).Item(0).InnerText.ToString())
+                writer.WriteLine(": " & doc.GetElementsByTagName(Replace(Label5.Text, " ", "_")).Item(0).InnerText)
                 writer.Write(Label6.Text)
-                writer.WriteLine(": " & doc.GetElementsByTagName(Replace(Label6.Text, " ", "_")).Item(0).InnerText.ToString())
+                writer.WriteLine(": " & doc.GetElementsByTagName(Replace(Label6.Text, " ", "_")).Item(0).InnerText)
                 writer.Write(Label7.Text)
-                writer.WriteLine(": " & doc.GetElementsByTagName(Replace(Label7.Text, " ", "_")).Item(0).InnerText.ToString())
+                writer.WriteLine(": " & doc.GetElementsByTagName(Replace(Label7.Text, " ", "_")).Item(0).InnerText)
                 writer.Write(Label8.Text)
-                writer.WriteLine(": " & doc.GetElementsByTagName(Replace(Label8.Text, " ", "_")).Item(0).InnerText.ToString())
+                writer.WriteLine(": " & doc.GetElementsByTagName(Replace(Label8.Text, " ", "_")).Item(0).InnerText)
                 writer.Write(Label9.Text)
-                writer.WriteLine(": " & doc.GetElementsByTagName(Replace(Label9.Text, " ", "_")).Item(0).InnerText.ToString())
+                writer.WriteLine(": " & doc.GetElementsByTagName(Replace(Label9.Text, " ", "_")).Item(0).InnerText)
                 writer.Write(Label10.Text)
-                writer.WriteLine(": " & doc.GetElementsByTagName(Replace(Label10.Text, " ", "_")).Item(0).InnerText.ToString())
+                writer.WriteLine(": " & doc.GetElementsByTagName(Replace(Label10.Text, " ", "_")).Item(0).InnerText)
                 writer.Write(Label11.Text)
-                writer.WriteLine(": " & doc.GetElementsByTagName(Replace(Label11.Text, " ", "_")).Item(0).InnerText.ToString())
+                writer.WriteLine(": " & doc.GetElementsByTagName(Replace(Label11.Text, " ", "_")).Item(0).InnerText)
                 writer.Write(Label12.Text)
-                writer.WriteLine(": " & doc.GetElementsByTagName(Replace(Label12.Text, " ", "_")).Item(0).InnerText.ToString())
+                writer.WriteLine(": " & doc.GetElementsByTagName(Replace(Label12.Text, " ", "_")).Item(0).InnerText)
                 writer.Write(Label13.Text)
-                writer.WriteLine(": " & doc.GetElementsByTagName(Replace(Label13.Text, " ", "_")).Item(0).InnerText.ToString())
+                writer.WriteLine(": " & doc.GetElementsByTagName(Replace(Label13.Text, " ", "_")).Item(0).InnerText)
                 writer.Write(Label14.Text)
-                writer.WriteLine(": " & doc.GetElementsByTagName(Replace(Label14.Text, " ", "_")).Item(0).InnerText.ToString())
+                writer.WriteLine(": " & doc.GetElementsByTagName(Replace(Label14.Text, " ", "_")).Item(0).InnerText)
                 writer.Write(Label15.Text)
-                writer.WriteLine(": " & doc.GetElementsByTagName(Replace(Label15.Text, " ", "_")).Item(0).InnerText.ToString())
+                writer.WriteLine(": " & doc.GetElementsByTagName(Replace(Label15.Text, " ", "_")).Item(0).InnerText)
                 writer.WriteLine()
                 writer.WriteLine()
                 writer.WriteLine()
@@ -837,18 +836,18 @@ Public Class Form1
                 writer.Write("<tr>")
                 ' The trailing &nbsp; keeps empty cells from collapsing, so their borders still
                 ' show.
-                writer.WriteLine("<td>" & System.Net.WebUtility.HtmlEncode(doc.GetElementsByTagName(Replace(Label4.Text, " ", "_")).Item(0).InnerText.ToString()) & "&nbsp;</td>")
-                writer.WriteLine("<td>" & System.Net.WebUtility.HtmlEncode(doc.GetElementsByTagName(Replace(Label5.Text, " ", "_")).Item(0).InnerText.ToString()) & "&nbsp;</td>")
-                writer.WriteLine("<td>" & System.Net.WebUtility.HtmlEncode(doc.GetElementsByTagName(Replace(Label6.Text, " ", "_")).Item(0).InnerText.ToString()) & "&nbsp;</td>")
-                writer.WriteLine("<td>" & System.Net.WebUtility.HtmlEncode(doc.GetElementsByTagName(Replace(Label7.Text, " ", "_")).Item(0).InnerText.ToString()) & "&nbsp;</td>")
-                writer.WriteLine("<td>" & System.Net.WebUtility.HtmlEncode(doc.GetElementsByTagName(Replace(Label8.Text, " ", "_")).Item(0).InnerText.ToString()) & "&nbsp;</td>")
-                writer.WriteLine("<td>" & System.Net.WebUtility.HtmlEncode(doc.GetElementsByTagName(Replace(Label9.Text, " ", "_")).Item(0).InnerText.ToString()) & "&nbsp;</td>")
-                writer.WriteLine("<td>" & System.Net.WebUtility.HtmlEncode(doc.GetElementsByTagName(Replace(Label10.Text, " ", "_")).Item(0).InnerText.ToString()) & "&nbsp;</td>")
-                writer.WriteLine("<td>" & System.Net.WebUtility.HtmlEncode(doc.GetElementsByTagName(Replace(Label11.Text, " ", "_")).Item(0).InnerText.ToString()) & "&nbsp;</td>")
-                writer.WriteLine("<td>" & System.Net.WebUtility.HtmlEncode(doc.GetElementsByTagName(Replace(Label12.Text, " ", "_")).Item(0).InnerText.ToString()) & "&nbsp;</td>")
-                writer.WriteLine("<td>" & System.Net.WebUtility.HtmlEncode(doc.GetElementsByTagName(Replace(Label13.Text, " ", "_")).Item(0).InnerText.ToString()) & "&nbsp;</td>")
-                writer.WriteLine("<td>" & System.Net.WebUtility.HtmlEncode(doc.GetElementsByTagName(Replace(Label14.Text, " ", "_")).Item(0).InnerText.ToString()) & "&nbsp;</td>")
-                writer.WriteLine("<td>" & System.Net.WebUtility.HtmlEncode(doc.GetElementsByTagName(Replace(Label15.Text, " ", "_")).Item(0).InnerText.ToString()) & "&nbsp;</td>")
+                writer.WriteLine("<td>" & System.Net.WebUtility.HtmlEncode(doc.GetElementsByTagName(Replace(Label4.Text, " ", "_")).Item(0).InnerText) & "&nbsp;</td>")
+                writer.WriteLine("<td>" & System.Net.WebUtility.HtmlEncode(doc.GetElementsByTagName(Replace(Label5.Text, " ", "_")).Item(0).InnerText) & "&nbsp;</td>")
+                writer.WriteLine("<td>" & System.Net.WebUtility.HtmlEncode(doc.GetElementsByTagName(Replace(Label6.Text, " ", "_")).Item(0).InnerText) & "&nbsp;</td>")
+                writer.WriteLine("<td>" & System.Net.WebUtility.HtmlEncode(doc.GetElementsByTagName(Replace(Label7.Text, " ", "_")).Item(0).InnerText) & "&nbsp;</td>")
+                writer.WriteLine("<td>" & System.Net.WebUtility.HtmlEncode(doc.GetElementsByTagName(Replace(Label8.Text, " ", "_")).Item(0).InnerText) & "&nbsp;</td>")
+                writer.WriteLine("<td>" & System.Net.WebUtility.HtmlEncode(doc.GetElementsByTagName(Replace(Label9.Text, " ", "_")).Item(0).InnerText) & "&nbsp;</td>")
+                writer.WriteLine("<td>" & System.Net.WebUtility.HtmlEncode(doc.GetElementsByTagName(Replace(Label10.Text, " ", "_")).Item(0).InnerText) & "&nbsp;</td>")
+                writer.WriteLine("<td>" & System.Net.WebUtility.HtmlEncode(doc.GetElementsByTagName(Replace(Label11.Text, " ", "_")).Item(0).InnerText) & "&nbsp;</td>")
+                writer.WriteLine("<td>" & System.Net.WebUtility.HtmlEncode(doc.GetElementsByTagName(Replace(Label12.Text, " ", "_")).Item(0).InnerText) & "&nbsp;</td>")
+                writer.WriteLine("<td>" & System.Net.WebUtility.HtmlEncode(doc.GetElementsByTagName(Replace(Label13.Text, " ", "_")).Item(0).InnerText) & "&nbsp;</td>")
+                writer.WriteLine("<td>" & System.Net.WebUtility.HtmlEncode(doc.GetElementsByTagName(Replace(Label14.Text, " ", "_")).Item(0).InnerText) & "&nbsp;</td>")
+                writer.WriteLine("<td>" & System.Net.WebUtility.HtmlEncode(doc.GetElementsByTagName(Replace(Label15.Text, " ", "_")).Item(0).InnerText) & "&nbsp;</td>")
                 writer.Write("</tr>")
             Next
             writer.Write("</table></body></html>")
