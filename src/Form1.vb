@@ -481,7 +481,7 @@ Public Class Form1
     ''' Clears the form only. No file is touched.
     ''' </summary>
     Private Sub ButtonReset_Click(ByVal sender As Object, ByVal e As System.EventArgs)
-        'rest all
+        'reset all
         LabelErr.Text = ""
         TextBox4.Text = ""
         TextBox5.Text = ""
@@ -551,7 +551,7 @@ Public Class Form1
                 attachmentFile = attachmentFile + " " + fileDialog.FileName.Substring(fileDialog.FileName.LastIndexOf(Path.DirectorySeparatorChar) + 1)
                 ' Attaching a file with the same name to the same record again replaces the copy.
                 System.IO.File.Copy(fileDialog.FileName, attachmentFile, True)
-                'Call on the method that will put the file into the FlowLayOutPanel1  
+                'Call on the method that will put the file into panel1
                 Call ListFiles(sender, e)
             End If
         End If
@@ -621,7 +621,7 @@ Public Class Form1
             Dim fil() As FileInfo = dir.GetFiles("*.*")
 
             Array.Sort(fil, New clsCompareFileInfo)
-            'this line will sort the files by ascending order
+            'the line above sorts the files newest first
 
             'This code will place a button for each file into the panel  
             For Each file In fil
